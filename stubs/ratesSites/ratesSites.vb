@@ -1,6 +1,6 @@
 ' Stand-in for the four rate web sites that ratesUpdater reads (Bank of Israel, Bank Leumi, the IMF and the ECB),
-' which can't be reached here. Started as "ratesSites PORT", it listens on 127.0.0.1:PORT (0: a free port) and is reached as the
-' library's HTTP proxy (http_proxy=http://127.0.0.1:PORT), so the URLs in the code stay as they are.
+' which can't be reached here. Started as "ratesSites PORT" (0: a free port), it listens on 127.0.0.1:PORT and is
+' reached as the library's HTTP proxy (http_proxy=http://127.0.0.1:PORT), so the URLs in the code stay as they are.
 ' Each answer is computed from the request and rates.txt beside it, for any day up to today. A line of rates.txt
 ' holds a currency, its units per EUR, its Bank of Israel code and its Bank Leumi flag number ("-" for none).
 ' Bank Leumi buys cheques at 99% and cash at 98% of the trade rate, and sells them at 101% and 102%.
