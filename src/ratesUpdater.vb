@@ -172,6 +172,7 @@ Public Class ratesUpdater
             companies.Item(subKeyName) = companyConfig
             companyRegKey.Close()
         Next
+        submKey.Close()
 
         regKey.Close()
 
@@ -271,6 +272,8 @@ Public Class ratesUpdater
                     If rateExistsAction = rateExistsEnum.doNothing Then
                         Try
                             RSsetRateQuery = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                            Marshal.ReleaseComObject(RSsetRateQuery)
+                            RSsetRateQuery = Nothing
                             RSsetRateQuery = SBOObob.GetCurrencyRate(SBOCurrencyCode, Now)
                             If logOption = logOptionEnum.enabled Then Log(String.Format("Skipping updating of rate for currency {0}, since rate already exists ({1}).", SBOCurrencyCode, RSsetRateQuery.Fields.Item(0).Value), logTypeEnum.ltInfo)
                             Continue Do
@@ -285,6 +288,7 @@ Public Class ratesUpdater
                         End Try
                     End If
 
+                    totalCurrenciesTried += 1
                     rate = 0
                     Dim errorGettingrate As String = Nothing
                     If IsNumeric(currencyConstant) AndAlso CType(currencyConstant, Double) <> 0 Then
@@ -341,6 +345,8 @@ Public Class ratesUpdater
                             If noRateAction = noRateActionEnum.copyFromYesterday Then
                                 Try
                                     RSsetRateQuery = SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                                    Marshal.ReleaseComObject(RSsetRateQuery)
+                                    RSsetRateQuery = Nothing
                                     RSsetRateQuery = SBOObob.GetCurrencyRate(SBOCurrencyCode, Now.AddDays(-1))
 
                                     rate = RSsetRateQuery.Fields.Item(0).Value
@@ -372,8 +378,6 @@ Public Class ratesUpdater
                     successfulUpdates = successfulUpdates + 1
 
                     If logOption = logOptionEnum.enabled Then Log(String.Format("Updated exchange rate for {0} ({1})", SBOCurrencyCode, rate), logTypeEnum.ltSuccess)
-
-                    totalCurrenciesTried += 1
 
                 Catch ex As Exception
                     handleException(ex)
@@ -652,7 +656,7 @@ Public Class ratesUpdater
             webPageContent = URLResponseReader.ReadToEnd()
             URLResponseReader.Close()
         Catch ex As Exception
-            webPageContent = String.Format("Error petching {0}: {1}", URL, ex.Message)
+            Throw New Exception(String.Format("Error petching {0}: {1}", URL, ex.Message), ex)
         End Try
 
         Return webPageContent
