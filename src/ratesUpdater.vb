@@ -19,11 +19,11 @@ Public Class ratesUpdater
 
     Public runHour As Integer = 1
     Public runMinute As Integer = 0
-    Public noRateAction As Integer = 1
-    Public rateExistsAction As Integer = 0
-    Public rateSource As Integer = 0
+    Public noRateAction As Integer = noRateActionEnum.copyFromYesterday
+    Public rateExistsAction As Integer = rateExistsEnum.doNothing
+    Public rateSource As Integer = rateSourceEnum.bankOfIsrael
     Public roundRates As Boolean = False
-    Public roundType As Integer = 0
+    Public roundType As Integer = roundTypeEnum.up
     Public roundDigits As Integer = 0
 
     Public server As String = Nothing
