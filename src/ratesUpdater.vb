@@ -155,7 +155,7 @@ Public Class ratesUpdater
         dbServerType = CInt(regKey.GetValue("SQLServerType"))
 
 
-        Dim submKey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\brameVik\rateClick\Companies\", False)
+        Dim submKey As RegistryKey = Registry.LocalMachine.OpenSubKey(registry_main & "\" & registry_companiesSubKey, False)
 
         Dim subKeyNames As String() = submKey.GetSubKeyNames()
 
