@@ -420,8 +420,8 @@ Public Class ratesUpdater
 
             If rateSource = rateSourceEnum.imf Then
 
-                Dim ir As Double = getRateFromIMF(ISOBaseCode, valueDate.AddDays(-1))
-                rate = getRateFromIMF(ISOCode, valueDate.AddDays(-1)) / ir
+                Dim baseRate As Double = getRateFromIMF(ISOBaseCode, valueDate.AddDays(-1))
+                rate = getRateFromIMF(ISOCode, valueDate.AddDays(-1)) / baseRate
 
                 Log(String.Format("{0}/{1} rate, for {2:yyyy-MM-dd}, is {3}", ISOBaseCode, ISOCode, valueDate.AddDays(-1), rate), logTypeEnum.ltSuccess)
 
@@ -458,7 +458,7 @@ Public Class ratesUpdater
 
                                 ' For each node named "CURRENCY"
                                 Case "CURRENCY"
-                                    Dim currecnyCodeF03 As String = Nothing
+                                    Dim currencyCode As String = Nothing
 
                                     ' We have to sub-level to look for "CURRENCYCODE"
                                     ' and "RATE"
@@ -468,7 +468,7 @@ Public Class ratesUpdater
                                             Case "RATE"
                                                 rate = currencyNode.InnerText
 
-                                                If currecnyCodeF03 = ISOCode Then
+                                                If currencyCode = ISOCode Then
                                                     ' We already have the current currency code
                                                     If logOption = logOptionEnum.enabled Then Log(String.Format("Got exchange rate from Bank of Israel: {0}.", rate), logTypeEnum.ltInfo)
                                                     If rate = 0 Then Throw New Exception(String.Format("Got 0 rate from Israel Bank.", DateString, SBOCode))
@@ -476,7 +476,7 @@ Public Class ratesUpdater
                                                 End If
 
                                             Case "CURRENCYCODE"
-                                                currecnyCodeF03 = currencyNode.InnerText
+                                                currencyCode = currencyNode.InnerText
 
                                         End Select
                                     Next
@@ -576,8 +576,8 @@ Public Class ratesUpdater
                 Case Else
 
                     ' If the questionned local currency is not ILS, retrieve the rate against EUR
-                    Dim ExchangeRateURL_Base As Double = Get_Rate_Against_Euro(ISOBaseCode, valueDate)
-                    rate = Get_Rate_Against_Euro(ISOCode, valueDate) / ExchangeRateURL_Base
+                    Dim ExchangeRate_Base As Double = Get_Rate_Against_Euro(ISOBaseCode, valueDate)
+                    rate = Get_Rate_Against_Euro(ISOCode, valueDate) / ExchangeRate_Base
 
             End Select
 
