@@ -98,9 +98,7 @@ Public Class ratesUpdater
         If logFileName Is Nothing Then Exit Sub
         Dim fileOutput As String
 
-        Dim t As String = Now.ToString("yyyy-MM-dd HH:mm:ss")
-
-        fileOutput = t
+        fileOutput = Now.ToString("yyyy-MM-dd HH:mm:ss")
 
         Select Case logType
             Case ratesUpdater.logTypeEnum.ltFail
@@ -202,7 +200,6 @@ Public Class ratesUpdater
         ' ================================================================================================================================ '
         Dim SBOCompany As SAPbobsCOM.Company = Nothing
         Dim SBOCompanyConfiguration As companyConfiguration = Me.companies(companyDB)
-        Dim SQLQueryString As String = Nothing
         Dim SBOObob As SAPbobsCOM.SBObob = Nothing
         Dim RSQueryResults As SAPbobsCOM.Recordset = Nothing
         Dim RSsetRateQuery As SAPbobsCOM.Recordset = Nothing
@@ -303,8 +300,6 @@ Public Class ratesUpdater
                         rate = Math.Round(rate, 5)
                         Log(String.Format("Got rate: {0}", rate), logTypeEnum.ltInfo)
 
-                        rate = rate
-
                         If errorGettingrate Is Nothing Then
 
                             ' Round rate if we were commanded to
@@ -387,7 +382,7 @@ Public Class ratesUpdater
                 End Try
             Loop
 
-            If logOption = logOptionEnum.enabled Then Log(String.Format("Found {0} currencies in the company, {1} are to be updated, {2} successfully updated.", totalCurrenciesToUpdate.ToString(), totalCurrenciesTried.ToString(), successfulUpdates.ToString()), logTypeEnum.ltInfo)
+            If logOption = logOptionEnum.enabled Then Log(String.Format("Found {0} currencies in the company, {1} are to be updated, {2} successfully updated.", totalCurrenciesToUpdate, totalCurrenciesTried, successfulUpdates), logTypeEnum.ltInfo)
         Finally
             ' ================================================================================================================================ '
             ' End! Release COM objects                                                                                                         '
@@ -546,7 +541,7 @@ Public Class ratesUpdater
                         Dim rateMatches As Match = New Regex(rateRegEx).Match(webPage)
                         For I As Integer = 0 To rateMatches.Groups.Count - 1
                             ' Have to skip % fluctuation column
-                            If rateMatches.Groups(I).Value.ToString().Contains("%") Then
+                            If rateMatches.Groups(I).Value.Contains("%") Then
                                 If rateIndex > 1 Then rateIndex = rateIndex + 1
                                 Exit For
                             End If
@@ -567,7 +562,7 @@ Public Class ratesUpdater
                             End If
                         Next
 
-                        Throw New Exception(String.Format("Got non-numeric rate from Bank Leumi"))
+                        Throw New Exception("Got non-numeric rate from Bank Leumi")
 
                     Else
                         Throw New Exception("Wrong ILS rate source selected")
